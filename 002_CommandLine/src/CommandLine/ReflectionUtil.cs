@@ -1,0 +1,29 @@
+using System;
+using System.Reflection;
+
+namespace CommandLine
+{
+    /// <summary>
+    /// Finds the members of an options type that carry an attribute.
+    /// </summary>
+    internal static class ReflectionUtil
+    {
+        /// <summary>
+        /// The first method of the target's type marked with TAttribute, paired with that
+        /// attribute; null when there is none.
+        /// </summary>
+        public static Pair<MethodInfo, TAttribute> RetrieveMethod<TAttribute>(object target)
+            where TAttribute : Attribute
+        {
+            foreach (var method in target.GetType().GetMethods(BindingFlags.Public | BindingFlags.Instance))
+            {
+                var attribute = method.GetCustomAttribute<TAttribute>(true);
+                if (attribute != null)
+                {
+                    return new Pair<MethodInfo, TAttribute>(method, attribute);
+                }
+            }
+            return null;
+        }
+    }
+}
