@@ -36,13 +36,9 @@ namespace CommandLine
         public static OptionMap CreateMap(object target, CommandLineParserSettings settings)
         {
             var map = new OptionMap(settings);
-            foreach (var field in target.GetType().GetFields(BindingFlags.Public | BindingFlags.Instance))
+            foreach (var option in ReflectionUtil.RetrieveFields<OptionAttribute>(target))
             {
-                var attribute = field.GetCustomAttribute<OptionAttribute>(true);
-                if (attribute != null)
-                {
-                    map.Add(new OptionInfo(attribute, field));
-                }
+                map.Add(new OptionInfo(option.Right, option.Left));
             }
             return map;
         }

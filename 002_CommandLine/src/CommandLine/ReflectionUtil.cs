@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.Reflection;
 
 namespace CommandLine
@@ -24,6 +25,23 @@ namespace CommandLine
                 }
             }
             return null;
+        }
+
+        /// <summary>
+        /// The public fields of the target's type marked with TAttribute, each paired with that
+        /// attribute.
+        /// </summary>
+        public static IEnumerable<Pair<FieldInfo, TAttribute>> RetrieveFields<TAttribute>(object target)
+            where TAttribute : Attribute
+        {
+            foreach (var field in target.GetType().GetFields(BindingFlags.Public | BindingFlags.Instance))
+            {
+                var attribute = field.GetCustomAttribute<TAttribute>(true);
+                if (attribute != null)
+                {
+                    yield return new Pair<FieldInfo, TAttribute>(field, attribute);
+                }
+            }
         }
     }
 }

@@ -15,13 +15,12 @@ namespace CommandLine
         public TargetWrapper(object target)
         {
             _target = target;
-            foreach (var field in target.GetType().GetFields(BindingFlags.Public | BindingFlags.Instance))
+            foreach (var valueList in ReflectionUtil.RetrieveFields<ValueListAttribute>(target))
             {
-                var attribute = field.GetCustomAttribute<ValueListAttribute>(true);
-                if (attribute != null && field.FieldType == typeof(List<string>))
+                if (valueList.Left.FieldType == typeof(List<string>))
                 {
-                    _field = field;
-                    _attribute = attribute;
+                    _field = valueList.Left;
+                    _attribute = valueList.Right;
                     break;
                 }
             }

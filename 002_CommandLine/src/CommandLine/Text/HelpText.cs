@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Linq;
-using System.Reflection;
 using System.Text;
 
 namespace CommandLine.Text
@@ -52,18 +51,15 @@ namespace CommandLine.Text
         /// </summary>
         public void AddOptions(object options)
         {
-            foreach (var field in options.GetType().GetFields(BindingFlags.Public | BindingFlags.Instance))
+            foreach (var field in ReflectionUtil.RetrieveFields<OptionAttribute>(options))
             {
-                var option = field.GetCustomAttribute<OptionAttribute>(true);
-                if (option != null)
+                var option = field.Right;
+                var names = option.HasShortName ? "-" + option.ShortName : "  ";
+                if (option.HasLongName)
                 {
-                    var names = option.HasShortName ? "-" + option.ShortName : "  ";
-                    if (option.HasLongName)
-                    {
-                        names += (option.HasShortName ? ", " : "  ") + "--" + option.LongName;
-                    }
-                    _options.Add(new Pair<string, string>(names, option.HelpText ?? ""));
+                    names += (option.HasShortName ? ", " : "  ") + "--" + option.LongName;
                 }
+                _options.Add(new Pair<string, string>(names, option.HelpText ?? ""));
             }
         }
 
