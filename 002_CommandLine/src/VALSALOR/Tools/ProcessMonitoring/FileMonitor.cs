@@ -40,15 +40,10 @@ namespace VALSALOR.Tools.ProcessMonitoring
                 watcher.Created += (s, e) => changed.Set();
                 watcher.EnableRaisingEvents = true;
             }
-            filePath = fileMask.FindFiles().FirstOrDefault();
-            if (filePath == null)
+            filePath = null;
+            if (!FileFound(!includingExistingContent))
             {
                 Raise(FileMonitoringEventKind.WaitingForFile, pathWithMask);
-            }
-            else
-            {
-                position = includingExistingContent ? 0 : new FileInfo(filePath).Length;
-                Raise(FileMonitoringEventKind.MonitoringStarted, filePath);
             }
             stopping = false;
             thread = new Thread(() => Tail(forceSeconds)) { IsBackground = true };
@@ -91,17 +86,30 @@ namespace VALSALOR.Tools.ProcessMonitoring
             while (!stopping)
             {
                 changed.WaitOne(forceSeconds > 0 ? forceSeconds * 1000 : Timeout.Infinite);
+                if (FileFound(false))
+                {
+                    ReadAddedLines();
+                }
+            }
+        }
+
+        /// <summary>
+        /// Looks for the first matching file until one is found, and reports MonitoringStarted for it.
+        /// skipExistingContent: the content it holds now is not reported.
+        /// </summary>
+        private bool FileFound(bool skipExistingContent)
+        {
+            if (filePath == null)
+            {
+                filePath = fileMask.FindFiles().FirstOrDefault();
                 if (filePath == null)
                 {
-                    filePath = fileMask.FindFiles().FirstOrDefault();
-                    if (filePath == null)
-                    {
-                        continue;
-                    }
-                    Raise(FileMonitoringEventKind.MonitoringStarted, filePath);
+                    return false;
                 }
-                ReadAddedLines();
+                position = skipExistingContent ? new FileInfo(filePath).Length : 0;
+                Raise(FileMonitoringEventKind.MonitoringStarted, filePath);
             }
+            return true;
         }
 
         /// <summary>
