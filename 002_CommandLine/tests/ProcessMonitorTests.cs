@@ -13,15 +13,17 @@ namespace ProcessMonitoring.Tests
 {
     /// <summary>
     /// Drives ProcessMonitor with settings from ConfigurationFactory, as Main joins them, against real processes.
+    /// In one collection with AbortConditionTests, so that no other test's sleep is taken by name.
     /// </summary>
+    [Collection("Processes")]
     public class ProcessMonitorTests
     {
-        private static Process Start(string file, string arguments)
+        internal static Process Start(string file, string arguments)
         {
             return Process.Start(new ProcessStartInfo(file, arguments) { UseShellExecute = false });
         }
 
-        private static ProcessMonitoringResults Run(ProcessMonitor monitor, CommandlineArguments args)
+        internal static ProcessMonitoringResults Run(ProcessMonitor monitor, CommandlineArguments args)
         {
             return monitor.Run(ConfigurationFactory.BuildConfiguration(args));
         }
@@ -60,7 +62,10 @@ namespace ProcessMonitoring.Tests
         {
             using Process old = Start("sleep", "30");
             var monitor = new ProcessMonitor();
+            using var searching = new ManualResetEventSlim();
+            monitor.SearchingForProcess += (s, e) => searching.Set();
             var run = Task.Run(() => Run(monitor, new CommandlineArguments { processName = "sleep", waitForProcess = 5000, runtimeLimitSeconds = 1 }));
+            searching.Wait();
             Thread.Sleep(500);
             using Process started = Start("sleep", "30");
 

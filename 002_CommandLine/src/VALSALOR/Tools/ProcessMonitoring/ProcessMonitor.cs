@@ -51,6 +51,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
             {
                 monitors.Add(new RuntimeLimitMonitor(process, rules.runtimeLimit));
             }
+            AddMonitors(rules);
             ProcessMonitoringStarted?.Invoke(this, new ProcessMonitoringStartedEventArgs());
 
             while (!process.HasExited)
@@ -67,6 +68,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
                     results.TerminateReason = "User";
                     return Kill(process, settings, results);
                 }
+                process.Refresh();
                 foreach (AbortConditionMonitor monitor in monitors)
                 {
                     if (monitor.Check(process))
@@ -83,6 +85,47 @@ namespace VALSALOR.Tools.ProcessMonitoring
             }
             results.EndType = ProcessMonitoringEndType.ProcessExited;
             return results;
+        }
+
+        /// <summary>
+        /// The usage, GUI and file conditions whose options were given.
+        /// </summary>
+        private void AddMonitors(TerminationTriggerRules rules)
+        {
+            CpuUsageRules cpu = rules.CpuUsage;
+            int cores = cpu.Cores > 0 ? cpu.Cores : Environment.ProcessorCount;
+            AddIfGiven(cpu.HighPercent, t => new CpuUsageMonitor(UsageLimitKind.High, t, cores));
+            AddIfGiven(cpu.LowPercent, t => new CpuUsageMonitor(UsageLimitKind.Low, t, cores));
+            AddIfGiven(cpu.StaticPercentOffset, t => new CpuUsageMonitor(UsageLimitKind.Static, t, cores));
+            AddIfGiven(cpu.ThreadCpuCoreHighPercent, t => new ThreadCpuCoreUsageMonitor(t));
+            MemoryUsageRules memory = rules.MemoryUsage;
+            AddIfGiven(memory.HighMb, t => new MemoryUsageMonitor(UsageLimitKind.High, t, memory.UsePrivateWorkingSet));
+            AddIfGiven(memory.LowMb, t => new MemoryUsageMonitor(UsageLimitKind.Low, t, memory.UsePrivateWorkingSet));
+            AddIfGiven(memory.StaticMbOffset, t => new MemoryUsageMonitor(UsageLimitKind.Static, t, memory.UsePrivateWorkingSet));
+            if (rules.noRespondingGuiTimespan != TimeSpan.MinValue)
+            {
+                monitors.Add(new NotRespondingGuiMonitor(rules.noRespondingGuiTimespan));
+            }
+            FileMonitoringRules files = rules.FileMonitoring;
+            if (files.LastModifiedDateChanges.FileMask != string.Empty && files.LastModifiedDateChanges.TriggerData != TimeSpan.MinValue)
+            {
+                monitors.Add(new FileLastWriteTimeMonitor(files.LastModifiedDateChanges, files.IncludingExistingFiles));
+            }
+            if (files.ContainingText.FileMask != string.Empty)
+            {
+                monitors.Add(new FileContainsStringMonitor(files.ContainingText, files.IncludingExistingFiles));
+            }
+        }
+
+        /// <summary>
+        /// Units of -1 or a MinValue timespan: the option was not given.
+        /// </summary>
+        private void AddIfGiven(UsageTrigger trigger, Func<UsageTrigger, AbortConditionMonitor> create)
+        {
+            if (trigger.units != -1 && trigger.timespan != TimeSpan.MinValue)
+            {
+                monitors.Add(create(trigger));
+            }
         }
 
         /// <summary>

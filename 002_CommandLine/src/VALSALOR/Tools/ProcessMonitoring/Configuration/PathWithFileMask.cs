@@ -35,6 +35,14 @@ namespace VALSALOR.Tools.ProcessMonitoring.Configuration
         }
 
         /// <summary>
+        /// "folder/mask", or "folder/./mask" with the folders below.
+        /// </summary>
+        public override string ToString()
+        {
+            return System.IO.Path.Combine(Path, IncludingSubdirectories ? "." : "", FileMask);
+        }
+
+        /// <summary>
         /// The matching files in name order; none while the folder does not exist.
         /// </summary>
         public IEnumerable<string> FindFiles()
