@@ -32,16 +32,16 @@ namespace ProcessMonitoring.Tests
         }
 
         [Theory]
-        [InlineData(Yes, "cpuUsageHigh", "30;1;0.2", "CPU usage high")]
-        [InlineData("30", "cpuUsageLow", "5;1;0.2", "CPU usage low")]
-        [InlineData(Yes, "cpuUsageStatic", "40;1;0.5", "CPU usage static")]
-        [InlineData(Yes, "threadCpuCoreUsage", "30;1;0.2", "Thread CPU core usage high")]
-        [InlineData("30", "memoryUsageHigh", "0.2;1;0.2", "Memory usage high")]
-        [InlineData("30", "memoryUsageLow", "1000;1;0.2", "Memory usage low")]
-        [InlineData("30", "memoryUsageStatic", "5;1;0.2", "Memory usage static")]
-        public void UsageConditionKillsOnceMetForItsTimespan(string sleepOrShell, string option, string value, string reason)
+        [InlineData("sh", Yes, "cpuUsageHigh", "30;1;0.2", "CPU usage high")]
+        [InlineData("sleep", "30", "cpuUsageLow", "5;1;0.2", "CPU usage low")]
+        [InlineData("sh", Yes, "cpuUsageStatic", "40;1;0.5", "CPU usage static")]
+        [InlineData("sh", Yes, "threadCpuCoreUsage", "30;1;0.2", "Thread CPU core usage high")]
+        [InlineData("sleep", "30", "memoryUsageHigh", "0.2;1;0.2", "Memory usage high")]
+        [InlineData("sleep", "30", "memoryUsageLow", "1000;1;0.2", "Memory usage low")]
+        [InlineData("sleep", "30", "memoryUsageStatic", "5;1;0.2", "Memory usage static")]
+        public void UsageConditionKillsOnceMetForItsTimespan(string file, string arguments, string option, string value, string reason)
         {
-            using Process process = Start(sleepOrShell == "30" ? "sleep" : "sh", sleepOrShell);
+            using Process process = Start(file, arguments);
             var args = new CommandlineArguments { processId = process.Id, runtimeLimitSeconds = 4, cpuCores = 1 };
             typeof(CommandlineArguments).GetField(option).SetValue(args, value);
             var watch = Stopwatch.StartNew();
