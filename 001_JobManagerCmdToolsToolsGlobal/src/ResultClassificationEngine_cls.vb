@@ -64,10 +64,8 @@ Public Class ResultClassificationEngine_cls
 
     Public Sub ReadXml(ByVal ResultClassification_DPNE_p As String)
 
-        ' A Static local in an instance method lives per instance, so the first resolved path
-        ' sticks and later arguments are ignored. An empty search result stays "", not Nothing, so
-        ' the search never runs again.
-        Static Dir As String
+        ' Each call resolves its own path; an empty path searches for the default file.
+        Dim Dir As String = Nothing
 
         If Dir Is Nothing Then
             Dim FileName_text As String = "ResultClassification.xml"

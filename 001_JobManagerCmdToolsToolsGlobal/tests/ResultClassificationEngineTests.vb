@@ -31,6 +31,13 @@ Public Class ResultClassificationEngineTests
         Engine_loc.ReadXml("")
         Assert.True(Engine_loc.DataReadStatus.ReturnOk)
         Assert.Equal(2, Engine_loc.ResultClassi_Obj.ResultClassiRules_Obj.Count)
+
+        ' A later call with a path reads that file, not the one found before.
+        Dim Other_loc As New ResultClassificationEngine_cls()
+        Other_loc.ResultClassi_Obj.ResultClassiRules_Obj.Add(Rule("other"))
+        Other_loc.WriteXml(IO.Path.Combine(Dir_loc, "Other.xml"))
+        Engine_loc.ReadXml(IO.Path.Combine(Dir_loc, "Other.xml"))
+        Assert.Equal("other", Engine_loc.ResultClassi_Obj.ResultClassiRules_Obj.Single().Key)
     End Sub
 
     <Fact>

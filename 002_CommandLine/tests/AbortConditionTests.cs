@@ -1,5 +1,6 @@
 using System;
 using System.Diagnostics;
+using System.Globalization;
 using System.IO;
 using System.Threading;
 using System.Threading.Tasks;
@@ -51,6 +52,20 @@ namespace ProcessMonitoring.Tests
             Assert.Equal(ProcessMonitoringEndType.ProcessKilled, results.EndType);
             Assert.StartsWith(reason + " [", results.TerminateReason);
             Assert.True(watch.Elapsed >= TimeSpan.FromSeconds(1));
+        }
+
+        [Fact]
+        public void FractionalValuesTakeAPointOnACommaCulture()
+        {
+            CultureInfo culture = CultureInfo.CurrentCulture;
+            CultureInfo.CurrentCulture = new CultureInfo("de-DE");
+            try
+            {
+                var trigger = ConfigurationFactory.BuildConfiguration(new CommandlineArguments { cpuUsageHigh = "2.75;1.5" }).TerminationTriggerRules.CpuUsage.HighPercent;
+                Assert.Equal(2.75, trigger.units);
+                Assert.Equal(TimeSpan.FromSeconds(1.5), trigger.timespan);
+            }
+            finally { CultureInfo.CurrentCulture = culture; }
         }
 
         [Fact]

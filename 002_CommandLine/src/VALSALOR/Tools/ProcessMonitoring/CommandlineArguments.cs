@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Text;
 using CommandLine;
 using CommandLine.Text;
@@ -284,14 +285,13 @@ namespace VALSALOR.Tools.ProcessMonitoring
 
         /// <summary>
         /// argumentNumber is 1-based. Out of range positions and unparsable parts both yield
-        /// defaultValue. Double.TryParse uses the current culture, so a decimal point may not parse
-        /// on cultures using a comma.
+        /// defaultValue. Parts are read with the invariant culture, so 2.75 is 2.75 on every system.
         /// </summary>
         private double ParseDouble(string str, int argumentNumber = 1, double defaultValue = -1)
         {
             var arything = str.Split(';');
             return arything.Length >= argumentNumber && argumentNumber > 0
-                ? Double.TryParse(arything[argumentNumber - 1], out double number)
+                ? Double.TryParse(arything[argumentNumber - 1], NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double number)
                     ? number
                     : defaultValue
                 : defaultValue;

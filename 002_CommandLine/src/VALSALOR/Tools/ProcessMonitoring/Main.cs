@@ -373,7 +373,7 @@ namespace VALSALOR.Tools.ProcessMonitoring
     #region processLocation event handling
     public static void ProcessMonitorSearchingForProcess(object sender, SearchingForProcessEventArgs e)
     {
-      consoleTitle_obj.Status = string.Format("waiting for Process [{0} Sec.]", e.WaitTime.TotalSeconds);
+      consoleTitle_obj.Status = e.WaitTime == System.TimeSpan.MinValue ? "searching for running Process" : string.Format("waiting for Process [{0} Sec.]", e.WaitTime.TotalSeconds);
       // TimeSpan.MinValue marks a search for an already running process with no waiting period.
       if (e.WaitTime == System.TimeSpan.MinValue)
       {
