@@ -65,23 +65,21 @@ Public Class ResultClassificationEngine_cls
     Public Sub ReadXml(ByVal ResultClassification_DPNE_p As String)
 
         ' Each call resolves its own path; an empty path searches for the default file.
-        Dim Dir As String = Nothing
+        Dim Dir As String
 
-        If Dir Is Nothing Then
-            Dim FileName_text As String = "ResultClassification.xml"
-            Dim DirSearch_COMMENT As String = "JobManagerCmdTools_Resources"
-            Dim DirSearch_RELEASE As String = "..\10-src\JobManager.CmdTools\03." & DirSearch_COMMENT
+        Dim FileName_text As String = "ResultClassification.xml"
+        Dim DirSearch_COMMENT As String = "JobManagerCmdTools_Resources"
+        Dim DirSearch_RELEASE As String = "..\10-src\JobManager.CmdTools\03." & DirSearch_COMMENT
 
-            Dir = ResultClassification_DPNE_p
-            If Dir.Equals("") Then
-                ' The search looks under the application folder, first the resources folder and
-                ' then the relative source path.
-                DirSearch_COMMENT = System.IO.Path.Combine(My.Application.Info.DirectoryPath, DirSearch_COMMENT)
-                Dir = VALSALOR.Tools.JF_ToolsFile.FileFindFirstFileInSubDir(DirSearch_COMMENT, FileName_text)
-                If Dir = "" Then
-                    DirSearch_RELEASE = System.IO.Path.Combine(My.Application.Info.DirectoryPath, DirSearch_RELEASE)
-                    Dir = VALSALOR.Tools.JF_ToolsFile.FileFindFirstFileInSubDir(DirSearch_RELEASE, FileName_text)
-                End If
+        Dir = ResultClassification_DPNE_p
+        If Dir.Equals("") Then
+            ' The search looks under the application folder, first the resources folder and
+            ' then the relative source path.
+            DirSearch_COMMENT = System.IO.Path.Combine(My.Application.Info.DirectoryPath, DirSearch_COMMENT)
+            Dir = VALSALOR.Tools.JF_ToolsFile.FileFindFirstFileInSubDir(DirSearch_COMMENT, FileName_text)
+            If Dir = "" Then
+                DirSearch_RELEASE = System.IO.Path.Combine(My.Application.Info.DirectoryPath, DirSearch_RELEASE)
+                Dir = VALSALOR.Tools.JF_ToolsFile.FileFindFirstFileInSubDir(DirSearch_RELEASE, FileName_text)
             End If
         End If
 
