@@ -289,9 +289,9 @@ namespace VALSALOR.Tools.ProcessMonitoring
         /// </summary>
         private double ParseDouble(string str, int argumentNumber = 1, double defaultValue = -1)
         {
-            var arything = str.Split(';');
-            return arything.Length >= argumentNumber && argumentNumber > 0
-                ? Double.TryParse(arything[argumentNumber - 1], NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double number)
+            var parts = str.Split(';');
+            return parts.Length >= argumentNumber && argumentNumber > 0
+                ? Double.TryParse(parts[argumentNumber - 1], NumberStyles.Float | NumberStyles.AllowThousands, CultureInfo.InvariantCulture, out double number)
                     ? number
                     : defaultValue
                 : defaultValue;
@@ -302,9 +302,9 @@ namespace VALSALOR.Tools.ProcessMonitoring
         /// </summary>
         private int ParseInt32(string str, int argumentNumber = 1, int defaultValue = 1)
         {
-            var arything = str.Split(';');
-            return arything.Length >= argumentNumber && argumentNumber > 0
-                ? Int32.TryParse(arything[argumentNumber - 1], out int number)
+            var parts = str.Split(';');
+            return parts.Length >= argumentNumber && argumentNumber > 0
+                ? Int32.TryParse(parts[argumentNumber - 1], out int number)
                     ? number
                     : defaultValue
                 : defaultValue;
