@@ -68,15 +68,15 @@ Public Class ResultClassificationEngine_cls
         Dim Dir As String
 
         Dim FileName_text As String = "ResultClassification.xml"
-        Dim DirSearch_COMMENT As String = "JobManagerCmdTools_Resources"
-        Dim DirSearch_RELEASE As String = "..\10-src\JobManager.CmdTools\03." & DirSearch_COMMENT
+        Dim DirSearch_RESOURCES As String = "JobManagerCmdTools_Resources"
+        Dim DirSearch_RELEASE As String = "..\10-src\JobManager.CmdTools\03." & DirSearch_RESOURCES
 
         Dir = ResultClassification_DPNE_p
         If Dir.Equals("") Then
             ' The search looks under the application folder, first the resources folder and
             ' then the relative source path.
-            DirSearch_COMMENT = System.IO.Path.Combine(My.Application.Info.DirectoryPath, DirSearch_COMMENT)
-            Dir = VALSALOR.Tools.JF_ToolsFile.FileFindFirstFileInSubDir(DirSearch_COMMENT, FileName_text)
+            DirSearch_RESOURCES = System.IO.Path.Combine(My.Application.Info.DirectoryPath, DirSearch_RESOURCES)
+            Dir = VALSALOR.Tools.JF_ToolsFile.FileFindFirstFileInSubDir(DirSearch_RESOURCES, FileName_text)
             If Dir = "" Then
                 DirSearch_RELEASE = System.IO.Path.Combine(My.Application.Info.DirectoryPath, DirSearch_RELEASE)
                 Dir = VALSALOR.Tools.JF_ToolsFile.FileFindFirstFileInSubDir(DirSearch_RELEASE, FileName_text)
